@@ -179,7 +179,7 @@ L0:
 
     End Function
 
-    Public Function CheckStatus(ByVal BoardAddress As Integer, ByVal ChannelNumber As Integer, ByVal MilliSecondWait As Integer) As Integer
+    Public Function CheckStatus(ByVal BoardAddress As Integer, ByVal ChannelNumber As Integer, ByVal MilliSecondWait As Integer) As String
 
         On Error GoTo L0
 
@@ -202,8 +202,8 @@ L0:
         strStatus = Right(strStatus, 3)
         strStatus = Left(strStatus, 1)
 
-        ' The one-character string is implicitly converted to the Integer result.
-        CheckStatus = strStatus
+        ' The one-character string must be a digit; anything else answers "ERR".
+        CheckStatus = CInt(strStatus)
 
         Exit Function
 L0:

@@ -78,10 +78,11 @@ Public Class SerialDriverTests
     End Sub
 
     <Fact>
-    Public Sub CheckStatusReadsTheChannelDigit()
+    Public Sub CheckStatusReadsTheChannelDigitElseErr()
+        Assert.Equal("ERR", Driver.CheckStatus(2, 4, 0))
         Driver.PortConnect(7)
         Dim received = Answer("1" & vbCrLf)
-        Assert.Equal(1, Driver.CheckStatus(2, 4, 300))
+        Assert.Equal("1", Driver.CheckStatus(2, 4, 300))
         Assert.Equal("@2 S4", received.Result)
     End Sub
 
