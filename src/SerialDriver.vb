@@ -17,7 +17,7 @@ Public Class SerialDriver
 
     Public Function PortConnect(ByVal PortNumber As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         With COMPort
             .CommPort = PortNumber
@@ -36,7 +36,7 @@ Public Class SerialDriver
         PortConnect = "OK"
 
         Exit Function
-L0:
+ERR_END:
         PortConnect = "ERR"
 
     End Function
@@ -59,7 +59,7 @@ ERR_END:
 
     Public Function TurnOn(ByVal BoardAddress As Integer, ByVal ChannelNumber As Integer, ByVal MilliSecondWait As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         Dim outgoing As String
 
@@ -75,13 +75,13 @@ ERR_END:
         TurnOn = "OK"
 
         Exit Function
-L0:
+ERR_END:
         TurnOn = "ERR"
 
     End Function
     Public Function TurnOff(ByVal BoardAddress As Integer, ByVal ChannelNumber As Integer, ByVal MilliSecondWait As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         Dim outgoing As String
 
@@ -93,14 +93,14 @@ L0:
 
         TurnOff = "OK"
         Exit Function
-L0:
+ERR_END:
         TurnOff = "ERR"
 
     End Function
 
     Public Function Toggle(ByVal BoardAddress As Integer, ByVal ChannelNumber As Integer, ByVal MilliSecondWait As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         Dim outgoing As String
 
@@ -113,14 +113,14 @@ L0:
         Toggle = "OK"
 
         Exit Function
-L0:
+ERR_END:
         Toggle = "ERR"
 
     End Function
 
     Public Function TurnOnAll(ByVal BoardAddress As Integer, ByVal MilliSecondWait As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         Dim outgoing As String
 
@@ -134,14 +134,14 @@ L0:
         TurnOnAll = "OK"
 
         Exit Function
-L0:
+ERR_END:
         TurnOnAll = "ERR"
 
     End Function
 
     Public Function TurnOffAll(ByVal BoardAddress As Integer, ByVal MilliSecondWait As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         Dim outgoing As String
 
@@ -154,14 +154,14 @@ L0:
         TurnOffAll = "OK"
 
         Exit Function
-L0:
+ERR_END:
         TurnOffAll = "ERR"
 
     End Function
 
     Public Function Toggle_All(ByVal BoardAddress As Integer, ByVal MilliSecondWait As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         Dim outgoing As String
 
@@ -174,14 +174,14 @@ L0:
         Toggle_All = "OK"
 
         Exit Function
-L0:
+ERR_END:
         Toggle_All = "ERR"
 
     End Function
 
     Public Function CheckStatus(ByVal BoardAddress As Integer, ByVal ChannelNumber As Integer, ByVal MilliSecondWait As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         Dim outgoing As String
         Dim incoming As String
@@ -206,14 +206,14 @@ L0:
         CheckStatus = CInt(strStatus)
 
         Exit Function
-L0:
+ERR_END:
 
         CheckStatus = "ERR"
     End Function
 
     Public Function CheckStatusAll(ByVal BoardAddress As Integer, ByVal MilliSecondWait As Integer) As String
 
-        On Error GoTo L0
+        On Error GoTo ERR_END
 
         Dim outgoing As String
         Dim incoming As String
@@ -237,7 +237,7 @@ L0:
         CheckStatusAll = strBinStatus
 
         Exit Function
-L0:
+ERR_END:
 
         CheckStatusAll = "ERR"
     End Function
