@@ -184,7 +184,6 @@ ERR_END:
         On Error GoTo ERR_END
 
         Dim outgoing As String
-        Dim incoming As String
         Dim strStatus As String
 
         outgoing = "@" & BoardAddress & Space(1) & "S" & ChannelNumber & vbCr
@@ -195,8 +194,7 @@ ERR_END:
 
         ' Takes whatever has arrived by the end of the wait, so a wait that is too short can
         ' leave the reply incomplete.
-        incoming = COMPort.Input
-        strStatus = incoming
+        strStatus = COMPort.Input
         ' Keeps the third character from the end. For example, "ABCDE" becomes "CDE" and then
         ' "C".
         strStatus = Right(strStatus, 3)
@@ -216,7 +214,6 @@ ERR_END:
         On Error GoTo ERR_END
 
         Dim outgoing As String
-        Dim incoming As String
         Dim strStatus As String, strBinStatus As String
 
         outgoing = "@" & BoardAddress & Space(1) & "S0" & vbCr
@@ -225,8 +222,7 @@ ERR_END:
 
         Thread.Sleep(MilliSecondWait)
 
-        incoming = COMPort.Input
-        strStatus = incoming
+        strStatus = COMPort.Input
         ' Takes the two characters just before the last two as a hex byte. For example,
         ' "xxA5yy" gives "A5", which becomes "10100101".
         strStatus = Right(strStatus, 4)
@@ -254,18 +250,16 @@ ERR_END:
         Dim lngHEX As Long
         Dim lngBIN As Short
         Dim strBIN As String
-        Dim varTemp As String
 
         ' Prefix with zeroes to make 8 hex digits
-        varTemp = strHex
         ' Padding to 8 hex digits yields 32 bits, so the final Mid can always take bits 25 to
         ' 32.
-        varTemp = Right("00000000" & varTemp, 8)
+        strHex = Right("00000000" & strHex, 8)
 
         ' Convert each hex digit to binary
         For I = 8 To 1 Step -1
             ' Get the decimal value of a single hex digit
-            lngHEX = CLng("&H" & Mid$(varTemp, I, 1))
+            lngHEX = CLng("&H" & Mid$(strHex, I, 1))
 
             ' Convert the hex digit to its 4-bit binary representation
             lngBIN = 1
