@@ -248,7 +248,7 @@ ERR_END:
         Dim I As Short
         Dim J As Short
         Dim lngHEX As Long
-        Dim lngBIN As Short
+        Dim intMask As Short
         Dim strBIN As String
 
         ' Prefix with zeroes to make 8 hex digits
@@ -262,18 +262,18 @@ ERR_END:
             lngHEX = CLng("&H" & Mid$(strHex, I, 1))
 
             ' Convert the hex digit to its 4-bit binary representation
-            lngBIN = 1
+            intMask = 1
             strBIN = ""
 
             ' Tests masks 1, 2, 4 and 8 and prepends each bit, so the most significant bit
             ' ends up first. For example, hex "A" gives "1010".
             For J = 3 To 0 Step -1
-                If (CShort(lngHEX) And lngBIN) Then
+                If (lngHEX And intMask) Then
                     strBIN = "1" & strBIN
                 Else
                     strBIN = "0" & strBIN
                 End If
-                lngBIN = lngBIN * 2
+                intMask = intMask * 2
             Next J
 
             ' Build the string of binary digits
